@@ -146,7 +146,13 @@ Module modAboutExcel2
         FP_GetWorkbook = False
         g_strFatalErrMSG = String.Empty
         Try
-            objExcelTS = Type.GetTypeFromProgID(g_cnsExcelApplication)
+            Try
+                objExcelTS = Type.GetTypeFromProgID(g_cnsExcelApplication)
+            Catch exProgID As NotImplementedException
+                ' Mono has no unmanaged activation. CreateObject there makes the class whose ProgId
+                ' attribute fits, and its type stands in for the registered one.
+                objExcelTS = CreateObject(g_cnsExcelApplication).GetType()
+            End Try
             If objExcelTS Is Nothing Then
                 g_strFatalErrMSG = "Excelがインストールされていません。"
                 If blnDispFatalError Then _
