@@ -402,6 +402,9 @@ Partial Public Class frmExcelVBASearchKeywords
                         End If
                         intLineCnt += 1
                     End While
+                    ' Mono starts editing the first added row. RefreshEdit puts the cell's value in the edit box,
+                    ' so ending that edit keeps it.
+                    .RefreshEdit()
                 End With
 
             End If
@@ -445,6 +448,7 @@ Partial Public Class frmExcelVBASearchKeywords
                                     .Rows(intLineCnt).Cells(0).Value = objSR.ReadLine()
                                     intLineCnt += 1
                                 End While
+                                .RefreshEdit()
                             End With
                             objSR.Close()
                         End Using
