@@ -98,14 +98,15 @@ Public Module Ui
         Loop
     End Sub
 
-    ''' <summary>Rows of a result sheet from row 2 on, each cell as text, columns A..lastColumn.</summary>
+    ''' <summary>Data rows of a result sheet from row 2 on, each cell as text, columns A..lastColumn.</summary>
     Public Function SheetRows(objSheet As Object, intLastColumn As Integer) As List(Of String())
         Dim tblRow As New List(Of String())
         Dim intRow As Integer = 2
-        Do While objSheet.Cells(intRow, 1).Value IsNot Nothing
+        ' Column A holds =ROW()-1 in the header's row and below, so a data row is one with any other value.
+        Do While Enumerable.Range(2, intLastColumn - 1).Any(Function(c) objSheet.Cells(intRow, c).Value IsNot Nothing)
             Dim tblCell(intLastColumn - 1) As String
             For intCol As Integer = 1 To intLastColumn
-                tblCell(intCol - 1) = CStr(objSheet.Cells(intRow, intCol).Value)
+                tblCell(intCol - 1) = CStr(objSheet.Cells(intRow, intCol).Value) & ""
             Next
             tblRow.Add(tblCell)
             intRow += 1
