@@ -140,12 +140,17 @@ Public Class FormTests
             Sub()
                 Dim frmMain As frmExcelVBASearchKeywords = StartMainForm("Alpha", m_strFolderA, "Beta", m_strFolderB)
                 frmMain.CBO_SYSTEM_TITLE.SelectedIndex = 0
-                Using objBoxes As New BoxAnswerer(DialogResult.Yes)
+                Using objBoxes As New BoxAnswerer(DialogResult.Yes, DialogResult.No)
                     frmMain.MNU_DELETE_TITLE.PerformClick()
                     Assert.Equal("システムタイトル「Alpha」を削除します。" & vbCrLf & "よろしいですね？", objBoxes.Texts.Single())
+                    Assert.Equal({"Beta"}, frmMain.CBO_SYSTEM_TITLE.Items.Cast(Of String)())
+                    Assert.Equal("", frmMain.CCN_PATHNAME.PathName)
+                    ' Once the form is idle again after the deletion, the menu takes clicks as before.
+                    Pump()
+                    frmMain.CBO_SYSTEM_TITLE.SelectedIndex = 0
+                    frmMain.MNU_DELETE_TITLE.PerformClick()
+                    Assert.Equal(2, objBoxes.Texts.Count)
                 End Using
-                Assert.Equal({"Beta"}, frmMain.CBO_SYSTEM_TITLE.Items.Cast(Of String)())
-                Assert.Equal("", frmMain.CCN_PATHNAME.PathName)
                 frmMain.Close()
                 Assert.Equal({"Beta"}, Settings.SystemTitle.Cast(Of String)())
                 Assert.Equal({m_strFolderB}, Settings.RootPathname.Cast(Of String)())
@@ -172,6 +177,60 @@ Public Class FormTests
                 Dim frmMain As frmExcelVBASearchKeywords = StartMainForm()
                 Raise(frmMain, "ProcessDialogKey", Keys.Escape)
                 Assert.True(frmMain.IsDisposed)
+            End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub GuideShipsBesideTheProgramAndAFailureToOpenItShowsAMessage()
+        Dim strGuide As String = Path.Combine(Path.GetDirectoryName(GetType(frmExcelVBASearchKeywords).Assembly.Location), "ExcelVBAキーワード使用一覧.txt")
+        Assert.StartsWith("ExcelVBAキーワード使用一覧", File.ReadAllText(strGuide))
+        File.Move(strGuide, strGuide & ".moved")
+        Try
+            OnUiThread(
+                Sub()
+                    Dim frmMain As frmExcelVBASearchKeywords = StartMainForm()
+                    Using objBoxes As New BoxAnswerer()
+                        frmMain.MNU_GUIDE.PerformClick()
+                        Assert.NotEmpty(objBoxes.Texts.Single())
+                    End Using
+                    frmMain.Close()
+                End Sub)
+        Finally
+            File.Move(strGuide & ".moved", strGuide)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub ElapsedTimeMessageClosesItself()
+        OnUiThread(
+            Sub()
+                Dim frmMain As frmExcelVBASearchKeywords = StartMainForm()
+                Dim objWatch As Stopwatch = Stopwatch.StartNew()
+                MessageBox2.DialogShowTm(frmMain, "処理が終了しました。", 1, "ExcelVBAキーワード使用一覧",
+                                         MessageBoxButtons.OK, MessageBoxIcon.Information, MessageBoxDefaultButton.Button1)
+                Assert.InRange(objWatch.ElapsedMilliseconds, 900, 5000)
+                frmMain.Close()
+            End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub ClicksBeforeTheWindowIsShownOrRepeatedWithinTheDoubleClickTimeAreIgnored()
+        OnUiThread(
+            Sub()
+                Dim frmMain As New frmExcelVBASearchKeywords()
+                Using objBoxes As New BoxAnswerer()
+                    frmMain.BTN_OK.PerformClick()
+                    frmMain.Show()
+                    Pump()
+                    frmMain.BTN_OK.PerformClick()
+                    frmMain.BTN_OK.PerformClick()
+                    Pump()
+                    Assert.Single(objBoxes.Texts)
+                    frmMain.BTN_OK.PerformClick()
+                    Pump()
+                    Assert.Equal(2, objBoxes.Texts.Count)
+                End Using
+                frmMain.Close()
             End Sub)
     End Sub
 

@@ -27,7 +27,10 @@ Public Module Ui
         If objError IsNot Nothing Then Throw New Exception(objError.ToString(), objError)
     End Sub
 
-    ''' <summary>Lets the message loop run, e.g. past the double-click time the form keeps.</summary>
+    ''' <summary>
+    ''' Lets the message loop run, e.g. past the double-click time the form keeps, then go idle as
+    ''' Application.Run does when no message waits (DoEvents alone raises no Idle under Mono).
+    ''' </summary>
     Public Sub Pump(Optional intMilliseconds As Integer = 0)
         If intMilliseconds = 0 Then intMilliseconds = SystemInformation.DoubleClickTime + 100
         Dim objWatch As Stopwatch = Stopwatch.StartNew()
@@ -35,6 +38,8 @@ Public Module Ui
             Application.DoEvents()
             Thread.Sleep(10)
         Loop While objWatch.ElapsedMilliseconds < intMilliseconds
+        GetType(Application).GetMethod("RaiseIdle", BindingFlags.Static Or BindingFlags.Public Or BindingFlags.NonPublic).
+            Invoke(Nothing, {EventArgs.Empty})
     End Sub
 
     ''' <summary>Starts the main window from the given profiles (title, folder, …) as saved settings.</summary>
