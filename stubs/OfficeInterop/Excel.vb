@@ -53,7 +53,6 @@ Namespace Microsoft.Office.Interop.Excel
         Friend Shared ReadOnly g_tblRunning As New List(Of Application)
         Friend m_intBookNo As Integer = 0
         Private m_frmWindow As frmExcelWindow
-        Private m_blnVisible As Boolean = False
 
         Public Sub New()
             Workbooks = New Workbooks(Me)
@@ -72,12 +71,8 @@ Namespace Microsoft.Office.Interop.Excel
         Public Property Selection As Object
 
         ' True で開いているブックを窓に表示する（再設定で新しいブックも表示される）
-        Public Property Visible As Boolean
-            Get
-                Return m_blnVisible
-            End Get
+        Public WriteOnly Property Visible As Boolean
             Set(value As Boolean)
-                m_blnVisible = value
                 If value Then
                     SyncLock g_tblRunning
                         If Not g_tblRunning.Contains(Me) Then g_tblRunning.Add(Me)
@@ -101,7 +96,6 @@ Namespace Microsoft.Office.Interop.Excel
             SyncLock g_tblRunning
                 g_tblRunning.Remove(Me)
             End SyncLock
-            m_blnVisible = False
             Dim frmWindow As frmExcelWindow = m_frmWindow
             m_frmWindow = Nothing
             If frmWindow IsNot Nothing AndAlso Not frmWindow.IsDisposed Then frmWindow.Close()
@@ -130,7 +124,6 @@ Namespace Microsoft.Office.Interop.Excel
 
         Default Public ReadOnly Property Item(Index As Object) As Workbook
             Get
-                If TypeOf Index Is String Then Return m_tblBook.Find(Function(b) b.Name = CStr(Index))
                 Return m_tblBook(CInt(Index) - 1)
             End Get
         End Property
@@ -247,7 +240,6 @@ Namespace Microsoft.Office.Interop.Excel
         Friend ReadOnly m_objBook As Workbook
         Friend ReadOnly m_tblCell As New Dictionary(Of Long, Object)
         Friend ReadOnly m_tblHidden As New HashSet(Of Integer)
-        Friend ReadOnly m_tblWidth As New Dictionary(Of Integer, Object)
 
         Friend Sub New(objBook As Workbook, strName As String)
             m_objBook = objBook
@@ -386,10 +378,7 @@ Namespace Microsoft.Office.Interop.Excel
         End Property
 
         ' 数式もセルの内容として保持する
-        Public Property FormulaR1C1 As Object
-            Get
-                Return Value
-            End Get
+        Public WriteOnly Property FormulaR1C1 As Object
             Set(value As Object)
                 Me.Value = value
             End Set
@@ -410,18 +399,6 @@ Namespace Microsoft.Office.Interop.Excel
         End Property
 
         Public Property ColumnWidth As Object
-            Get
-                Dim objWidth As Object = 8.43
-                m_objSheet.m_tblWidth.TryGetValue(m_intCol1, objWidth)
-                Return objWidth
-            End Get
-            Set(value As Object)
-                For intCol As Integer = m_intCol1 To m_intCol2
-                    m_objSheet.m_tblWidth(intCol) = value
-                Next
-            End Set
-        End Property
-
         Public Property NumberFormatLocal As Object
         Public Property HorizontalAlignment As Object
         Public Property VerticalAlignment As Object
