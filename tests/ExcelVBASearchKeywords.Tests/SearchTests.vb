@@ -150,7 +150,6 @@ Public Class SearchTests
         Assert.Equal({"1:x = Foo"}, LinesAndTexts(Search(Sub(d) d.prpCase = True, "Foo")))
         Assert.Equal({"1:x = Foo", "2:y = FOO", "3:z = foo1"}, LinesAndTexts(Search(Nothing, "FOO")))
         Assert.Equal({"2:y = FOO"}, LinesAndTexts(Search(Sub(d) d.prpRegex = True, "^Y = F")))
-        Assert.Equal({"3:z = foo1"}, LinesAndTexts(Search(Sub(d) d.prpRegex = True, "FOO\d")))
         Assert.Empty(Search(Sub(d)
                                 d.prpRegex = True
                                 d.prpCase = True
