@@ -82,7 +82,7 @@ Namespace Microsoft.Vbe.Interop
 
         Private Function FP_ReadStorage(tblFile() As Byte, ParamArray tblPath() As String) As VBProject
             Dim objProject As New VBProject
-            Using objRoot As RootStorage = RootStorage.Open(New MemoryStream(tblFile), StorageModeFlags.None)
+            Using objRoot As RootStorage = RootStorage.Open(New MemoryStream(tblFile, False), StorageModeFlags.None)
                 Dim objVba As Storage = objRoot
                 For Each strName As String In tblPath
                     If Not objVba.TryOpenStorage(strName, objVba) Then Return objProject

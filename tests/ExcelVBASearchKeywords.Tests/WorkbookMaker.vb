@@ -4,7 +4,8 @@ Imports OpenMcdf
 
 ''' <summary>
 ''' Writes workbook files holding a VBA project in the MS-OVBA layout: .xls/.xla as a compound file
-''' with _VBA_PROJECT_CUR/VBA, .xlsm/.xlam/.xlsb as a zip whose xl/vbaProject.bin holds VBA.
+''' with _VBA_PROJECT_CUR/VBA, .xlsm/.xlam/.xlsb as a zip whose xl/vbaProject.bin holds VBA
+''' in the layout other writers give it.
 ''' </summary>
 Public Module WorkbookMaker
     Private ReadOnly g_objShiftJis As Encoding = Encoding.GetEncoding(932)
@@ -19,7 +20,7 @@ Public Module WorkbookMaker
         End If
         Using objFile As FileStream = File.Create(strPath), objZip As New ZipArchive(objFile, ZipArchiveMode.Create)
             Using objPart As Stream = objZip.CreateEntry("xl/vbaProject.bin").Open()
-                Dim tblBin() As Byte = MakeCompoundFile(tblModule, "VBA")
+                Dim tblBin() As Byte = FreeSectorsAsZero(MakeCompoundFile(tblModule, "VBA"))
                 objPart.Write(tblBin, 0, tblBin.Length)
             End Using
         End Using
@@ -53,6 +54,15 @@ Public Module WorkbookMaker
             WriteStream(objVba, "dir", Compress(objDir.ToArray()))
         End Using
         Return objBytes.ToArray()
+    End Function
+
+    ''' <summary>Other writers (EPPlus) leave the first FAT sector's free entries 0, not FREESECT.</summary>
+    Private Function FreeSectorsAsZero(tblFile() As Byte) As Byte()
+        Dim intFat As Integer = 512 + 512 * BitConverter.ToInt32(tblFile, 76)
+        For ii As Integer = intFat To intFat + 511 Step 4
+            If BitConverter.ToUInt32(tblFile, ii) = &HFFFFFFFFUI Then Array.Clear(tblFile, ii, 4)
+        Next
+        Return tblFile
     End Function
 
     Private Sub Record(objDir As Stream, intId As Integer, tblData() As Byte)
