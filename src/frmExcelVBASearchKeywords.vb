@@ -582,9 +582,15 @@ Partial Public Class frmExcelVBASearchKeywords
         If g_objOmitDoubleClick.CheckDoubleClick(False) = False Then
             ' 起動プログラムのパス名
             Dim strAppPath As String = FP_GET_AppPath()
+            Dim strGuide As String = System.IO.Path.Combine(strAppPath, "ExcelVBAキーワード使用一覧.txt")
             Try
-                System.Diagnostics.Process.Start(System.IO.Path.Combine(strAppPath, _
-                                                 "ExcelVBAキーワード使用一覧.txt"))
+                Try
+                    System.Diagnostics.Process.Start(strGuide)
+                Catch ex As System.ComponentModel.Win32Exception When Environment.OSVersion.Platform = PlatformID.Unix AndAlso _
+                                                                      System.IO.File.Exists(strGuide)
+                    ' Mono のシェル実行は文書を開けない（xdg-open を見つけても起動しない）ため、xdg-open を直接起動する
+                    System.Diagnostics.Process.Start("xdg-open", """" & strGuide & """")
+                End Try
             Catch ex As Exception
                 MessageBox2.DialogShow(Me, ex.Message, "ExcelVBAキーワード使用一覧", _
                                        MessageBoxButtons.OK, _

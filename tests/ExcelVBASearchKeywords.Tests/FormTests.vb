@@ -181,22 +181,40 @@ Public Class FormTests
     End Sub
 
     <Fact>
-    Public Sub GuideShipsBesideTheProgramAndAFailureToOpenItShowsAMessage()
+    Public Sub GuideOpensThroughXdgOpenAndAFailureToOpenItShowsAMessage()
         Dim strGuide As String = Path.Combine(Path.GetDirectoryName(GetType(frmExcelVBASearchKeywords).Assembly.Location), "ExcelVBAキーワード使用一覧.txt")
         Assert.StartsWith("ExcelVBAキーワード使用一覧", File.ReadAllText(strGuide))
-        File.Move(strGuide, strGuide & ".moved")
+        ' A recording xdg-open first on PATH stands for the desktop's opener.
+        Dim strRecord As String = Path.Combine(m_strRoot, "opened")
+        File.WriteAllText(Path.Combine(m_strRoot, "xdg-open"), "#!/bin/sh" & vbLf & "echo ""$1"" > '" & strRecord & "'" & vbLf)
+        Process.Start("chmod", "+x " & Path.Combine(m_strRoot, "xdg-open")).WaitForExit()
+        Dim strPath As String = Environment.GetEnvironmentVariable("PATH")
+        Environment.SetEnvironmentVariable("PATH", m_strRoot & ":" & strPath)
         Try
             OnUiThread(
                 Sub()
                     Dim frmMain As frmExcelVBASearchKeywords = StartMainForm()
                     Using objBoxes As New BoxAnswerer()
                         frmMain.MNU_GUIDE.PerformClick()
-                        Assert.NotEmpty(objBoxes.Texts.Single())
+                        Dim datLimit As Date = Date.Now.AddSeconds(10)
+                        Do Until File.Exists(strRecord) AndAlso File.ReadAllText(strRecord) <> "" OrElse Date.Now > datLimit
+                            Pump()
+                        Loop
+                        Assert.Equal(strGuide, File.ReadAllText(strRecord).TrimEnd())
+                        Assert.Empty(objBoxes.Texts)
+
+                        File.Move(strGuide, strGuide & ".moved")
+                        Try
+                            frmMain.MNU_GUIDE.PerformClick()
+                            Assert.NotEmpty(objBoxes.Texts.Single())
+                        Finally
+                            File.Move(strGuide & ".moved", strGuide)
+                        End Try
                     End Using
                     frmMain.Close()
                 End Sub)
         Finally
-            File.Move(strGuide & ".moved", strGuide)
+            Environment.SetEnvironmentVariable("PATH", strPath)
         End Try
     End Sub
 
