@@ -287,9 +287,12 @@ Friend Class dlgExcelVBASearchKeywordsBt
             iiEnd = intEnd1 + 2
             With objSh1
                 ' The whole table is written in one call; array row i lands on sheet row i + 2.
-                ' Column A numbers each row from its own position, e.g. row 2 shows 1.
-                .Range(.Cells(2, 2), .Cells(iiEnd, 8)).Value = tbl1
-                .Range(.Cells(2, 1), .Cells(iiEnd, 1)).FormulaR1C1 = "=ROW()-1"
+                ' Column A numbers each row from its own position, e.g. row 2 shows 1. With no
+                ' hits nothing is written, so the header row stays.
+                If intEnd1 >= 0 Then
+                    .Range(.Cells(2, 2), .Cells(iiEnd, 8)).Value = tbl1
+                    .Range(.Cells(2, 1), .Cells(iiEnd, 1)).FormulaR1C1 = "=ROW()-1"
+                End If
 
                 ' With one file, the folder and file columns carry no information and are hidden.
                 ' With one folder and no subfolders, only the folder column is hidden. Column H
@@ -327,8 +330,10 @@ Friend Class dlgExcelVBASearchKeywordsBt
             '表2
             iiEnd = intEnd2 + 2
             With objSh2
-                .Range(.Cells(2, 2), .Cells(iiEnd, 6)).Value = tbl2
-                .Range(.Cells(2, 1), .Cells(iiEnd, 1)).FormulaR1C1 = "=ROW()-1"
+                If intEnd2 >= 0 Then
+                    .Range(.Cells(2, 2), .Cells(iiEnd, 6)).Value = tbl2
+                    .Range(.Cells(2, 1), .Cells(iiEnd, 1)).FormulaR1C1 = "=ROW()-1"
+                End If
                 Try
                     With .PageSetup
                         .LeftHeader = "&""ＭＳ Ｐゴシック""&9 " & g_strSystemTitle
@@ -347,7 +352,7 @@ Friend Class dlgExcelVBASearchKeywordsBt
             GP_SuspendExcelProc(objExcel, objWbk, True, False)
 
             '件数制限チェック
-            If tblSheet1.Length > intOneLength Then
+            If tblSheet1.Length > intOneLength + 1 Then
                 ' prpReturnValue becomes 2 when this capacity message is shown and 1 otherwise.
                 MessageBox2.DialogShow(Me, "実際の件数は、" & tblSheet1.Length.ToString & "件です。" & _
                                        vbCrLf & "※Excelの収容限度を超えました。", _

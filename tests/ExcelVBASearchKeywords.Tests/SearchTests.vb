@@ -23,6 +23,7 @@ Public Class SearchTests
         Public Hits As New List(Of String())
         Public States As New List(Of String())
         Public HiddenColumns As String = String.Empty
+        Public Header As String
     End Class
 
     ''' <summary>Runs the search dialog with the form's default options, changed by objSetUp.</summary>
@@ -59,6 +60,7 @@ Public Class SearchTests
                 If objExcel Is Nothing Then Return
                 Dim objSheet As Object = objExcel.Workbooks(1).Worksheets(1)
                 objResult.Hits = SheetRows(objSheet, 8)
+                objResult.Header = objSheet.Cells(1, 1).Value
                 objResult.States = SheetRows(objExcel.Workbooks(1).Worksheets(2), 6)
                 For Each strColumn As String In {"B", "C", "D"}
                     If objSheet.Columns("$" & strColumn).Hidden Then objResult.HiddenColumns &= strColumn
@@ -150,10 +152,12 @@ Public Class SearchTests
         Assert.Equal({"1:x = Foo"}, LinesAndTexts(Search(Sub(d) d.prpCase = True, "Foo")))
         Assert.Equal({"1:x = Foo", "2:y = FOO", "3:z = foo1"}, LinesAndTexts(Search(Nothing, "FOO")))
         Assert.Equal({"2:y = FOO"}, LinesAndTexts(Search(Sub(d) d.prpRegex = True, "^Y = F")))
-        Assert.Empty(Search(Sub(d)
-                                d.prpRegex = True
-                                d.prpCase = True
-                            End Sub, "^Y").Hits)
+        Dim objNone As Result = Search(Sub(d)
+                                           d.prpRegex = True
+                                           d.prpCase = True
+                                       End Sub, "^Y")
+        Assert.Empty(objNone.Hits)
+        Assert.Equal("№", objNone.Header)
     End Sub
 
     <Fact>
