@@ -1,4 +1,4 @@
-Imports VBA = Microsoft.Office.Interop.Excel
+Imports Excel = Microsoft.Office.Interop.Excel
 Imports VBE = Microsoft.Vbe.Interop
 Friend Class dlgExcelVBASearchKeywordsBt
 
@@ -190,10 +190,10 @@ Friend Class dlgExcelVBASearchKeywordsBt
 
         PRB_SYORITYU.Maximum = tblFilename.Length
 
-        Dim objExcel As VBA.Application = Nothing       ' Application
-        Dim objWbk As VBA.Workbook = Nothing            ' WorkBook
-        Dim objSh1 As VBA.Worksheet = Nothing           ' WorkSheet
-        Dim objSh2 As VBA.Worksheet = Nothing           ' WorkSheet
+        Dim objExcel As Excel.Application = Nothing       ' Application
+        Dim objWbk As Excel.Workbook = Nothing            ' WorkBook
+        Dim objSh1 As Excel.Worksheet = Nothing           ' WorkSheet
+        Dim objSh2 As Excel.Worksheet = Nothing           ' WorkSheet
 
         STS_GUIDE.Text = "Excelを起動しています．．．．"
         Me.Refresh()
@@ -440,7 +440,7 @@ Friend Class dlgExcelVBASearchKeywordsBt
     '-----------------------------------------------------------------------------
     '   名称：Excelファイル内　検索処理
     '-----------------------------------------------------------------------------
-    Private Function FP_FileProc(ByRef objExcel As VBA.Application, _
+    Private Function FP_FileProc(ByRef objExcel As Excel.Application, _
                                  ByRef strFilename As String, _
                                  ByRef tblSheet1() As g_typSheet1, _
                                  ByRef tblSheet2() As g_typSheet2) As Boolean
@@ -458,7 +458,7 @@ Friend Class dlgExcelVBASearchKeywordsBt
 
         'ワークブックオープン
 
-        Dim objWbk As VBA.Workbook = Nothing            ' WorkBook
+        Dim objWbk As Excel.Workbook = Nothing            ' WorkBook
         Dim strMSG As String = String.Empty
 
         ' Code 9 means this file could not be opened. It is logged on sheet 2 with an empty module
@@ -726,10 +726,10 @@ Friend Class dlgExcelVBASearchKeywordsBt
     '  処理日付：2016/03/10
     '  処理内容：シートセットアップ
     '=====================================================================
-    Private Sub GP_SetUpSheet(ByRef objExcel As VBA.Application, _
-                  ByRef objWBK As VBA.Workbook, _
-                  ByRef objSH1 As VBA.Worksheet, _
-                  ByRef objSH2 As VBA.Worksheet)
+    Private Sub GP_SetUpSheet(ByRef objExcel As Excel.Application, _
+                  ByRef objWBK As Excel.Workbook, _
+                  ByRef objSH1 As Excel.Worksheet, _
+                  ByRef objSH2 As Excel.Worksheet)
 
         STS_GUIDE.Text = "結果出力シートを作成しています．．．．"
         Me.Refresh()
@@ -763,7 +763,7 @@ Friend Class dlgExcelVBASearchKeywordsBt
         ' user's style is restored afterwards.
         Dim intRefStyle As Integer = objExcel.ReferenceStyle
 
-        objExcel.ReferenceStyle = VBA.XlReferenceStyle.xlR1C1
+        objExcel.ReferenceStyle = Excel.XlReferenceStyle.xlR1C1
 
         '**************************************************
         'シート設定
@@ -786,15 +786,15 @@ Friend Class dlgExcelVBASearchKeywordsBt
     '-----------------------------------------------------------------------------
     '   処理内容：
     '-----------------------------------------------------------------------------
-    Private Sub GP_SetUpSheet1(ByRef objExcel As VBA.Application, _
-                               ByRef objSH1 As VBA.Worksheet)
+    Private Sub GP_SetUpSheet1(ByRef objExcel As Excel.Application, _
+                               ByRef objSH1 As Excel.Worksheet)
 
-        Dim shtVAlign As Short = VBA.Constants.xlCenter
+        Dim shtVAlign As Short = Excel.Constants.xlCenter
         Dim blnTextWrap As Boolean = False
         ' Wrapping is needed when prev/next context is on, because records then hold line feeds.
         ' Top alignment keeps multi-line rows readable.
         If g_blnCellWordWrap Or g_blnPrevNext Then
-            shtVAlign = VBA.Constants.xlTop
+            shtVAlign = Excel.Constants.xlTop
             blnTextWrap = True
         End If
 
@@ -815,7 +815,7 @@ Friend Class dlgExcelVBASearchKeywordsBt
             With .Columns("$A")
                 .ColumnWidth = 3.2
                 .NumberFormatLocal = "0"
-                .HorizontalAlignment = VBA.Constants.xlRight
+                .HorizontalAlignment = Excel.Constants.xlRight
                 .VerticalAlignment = shtVAlign
             End With
 
@@ -823,7 +823,7 @@ Friend Class dlgExcelVBASearchKeywordsBt
             With .Columns("$B")
                 .ColumnWidth = 30
                 .NumberFormatLocal = "@"
-                .HorizontalAlignment = VBA.Constants.xlLeft
+                .HorizontalAlignment = Excel.Constants.xlLeft
                 .VerticalAlignment = shtVAlign
             End With
 
@@ -831,7 +831,7 @@ Friend Class dlgExcelVBASearchKeywordsBt
             With .Columns("$C")
                 .ColumnWidth = 30
                 .NumberFormatLocal = "@"
-                .HorizontalAlignment = VBA.Constants.xlLeft
+                .HorizontalAlignment = Excel.Constants.xlLeft
                 .VerticalAlignment = shtVAlign
             End With
 
@@ -839,7 +839,7 @@ Friend Class dlgExcelVBASearchKeywordsBt
             With .Columns("$D")
                 .ColumnWidth = 18
                 .NumberFormatLocal = "@"
-                .HorizontalAlignment = VBA.Constants.xlLeft
+                .HorizontalAlignment = Excel.Constants.xlLeft
                 .VerticalAlignment = shtVAlign
             End With
 
@@ -847,7 +847,7 @@ Friend Class dlgExcelVBASearchKeywordsBt
             With .Columns("$E")
                 .ColumnWidth = 5
                 .NumberFormatLocal = "#,##0;[赤]-#,##0"
-                .HorizontalAlignment = VBA.Constants.xlRight
+                .HorizontalAlignment = Excel.Constants.xlRight
                 .VerticalAlignment = shtVAlign
             End With
 
@@ -855,7 +855,7 @@ Friend Class dlgExcelVBASearchKeywordsBt
             With .Columns("$F")
                 .ColumnWidth = 20
                 .NumberFormatLocal = "@"
-                .HorizontalAlignment = VBA.Constants.xlLeft
+                .HorizontalAlignment = Excel.Constants.xlLeft
                 .VerticalAlignment = shtVAlign
             End With
 
@@ -863,7 +863,7 @@ Friend Class dlgExcelVBASearchKeywordsBt
             With .Columns("$G")
                 .ColumnWidth = 6.75
                 .NumberFormatLocal = "@"
-                .HorizontalAlignment = VBA.Constants.xlLeft
+                .HorizontalAlignment = Excel.Constants.xlLeft
                 .VerticalAlignment = shtVAlign
             End With
 
@@ -875,7 +875,7 @@ Friend Class dlgExcelVBASearchKeywordsBt
                     .ColumnWidth = 86
                 End If
                 .NumberFormatLocal = "G/標準"
-                .HorizontalAlignment = VBA.Constants.xlLeft
+                .HorizontalAlignment = Excel.Constants.xlLeft
                 .VerticalAlignment = shtVAlign
             End With
 
@@ -889,11 +889,11 @@ Friend Class dlgExcelVBASearchKeywordsBt
             .Range("$G$1").Value = "スコープ"
             .Range("$H$1").Value = "内容"
 
-            Dim objHead1 As VBA.Range = .Range("$A$1:$H$1")
+            Dim objHead1 As Excel.Range = .Range("$A$1:$H$1")
             With objHead1
                 .NumberFormatLocal = "@"
-                .HorizontalAlignment = VBA.Constants.xlCenter
-                .VerticalAlignment = VBA.Constants.xlCenter
+                .HorizontalAlignment = Excel.Constants.xlCenter
+                .VerticalAlignment = Excel.Constants.xlCenter
 
                 With .Font
                     .Name = "ＭＳ Ｐゴシック"
@@ -902,22 +902,22 @@ Friend Class dlgExcelVBASearchKeywordsBt
                     .ColorIndex = 2         '白
                 End With
 
-                With .Borders(VBA.XlBordersIndex.xlEdgeBottom)
+                With .Borders(Excel.XlBordersIndex.xlEdgeBottom)
                     .LineStyle = 1
                     .Weight = 2
-                    .ColorIndex = VBA.Constants.xlAutomatic
+                    .ColorIndex = Excel.Constants.xlAutomatic
                 End With
 
-                With .Borders(VBA.XlBordersIndex.xlInsideVertical)
+                With .Borders(Excel.XlBordersIndex.xlInsideVertical)
                     .LineStyle = 1
                     .Weight = 1
-                    .ColorIndex = VBA.Constants.xlAutomatic
+                    .ColorIndex = Excel.Constants.xlAutomatic
                 End With
 
                 With .Interior
                     .ColorIndex = 23
-                    .Pattern = VBA.Constants.xlSolid
-                    .PatternColorIndex = VBA.Constants.xlAutomatic
+                    .Pattern = Excel.Constants.xlSolid
+                    .PatternColorIndex = Excel.Constants.xlAutomatic
                 End With
 
                 'オートフィルタ未設定の場合には設定する
@@ -968,7 +968,7 @@ Friend Class dlgExcelVBASearchKeywordsBt
     '-----------------------------------------------------------------------------
     '   処理内容：
     '-----------------------------------------------------------------------------
-    Private Sub GP_SetFormatConditions1(ByRef objSH1 As VBA.Worksheet)
+    Private Sub GP_SetFormatConditions1(ByRef objSH1 As Excel.Worksheet)
 
         With objSH1
 
@@ -980,36 +980,36 @@ Friend Class dlgExcelVBASearchKeywordsBt
                 ' ROW()>2 skips the header and the first data row, which has no row above to
                 ' compare. A thin top border starts each new folder or file group.
                 With .Columns("$B:$C").FormatConditions
-                    .Add(Type:=VBA.XlFormatConditionType.xlExpression, _
+                    .Add(Type:=Excel.XlFormatConditionType.xlExpression, _
                         Formula1:="=AND(ROW()>2,OR(RC2<>R[-1]C2,RC3<>R[-1]C3))")
-                    With .Item(.Count).Borders(VBA.Constants.xlTop)
-                        .LineStyle = VBA.XlLineStyle.xlContinuous
+                    With .Item(.Count).Borders(Excel.Constants.xlTop)
+                        .LineStyle = Excel.XlLineStyle.xlContinuous
                         .TintAndShade = 0
-                        .Weight = VBA.XlBorderWeight.xlThin
+                        .Weight = Excel.XlBorderWeight.xlThin
                     End With
                     .Item(.Count).StopIfTrue = False
                 End With
 
                 ' With separate modules on, columns D to H also break at each new module.
                 With .Columns("$D:$H").FormatConditions
-                    .Add(Type:=VBA.XlFormatConditionType.xlExpression, _
+                    .Add(Type:=Excel.XlFormatConditionType.xlExpression, _
                         Formula1:="=AND(ROW()>2,OR(RC2<>R[-1]C2,RC3<>R[-1]C3,RC4<>R[-1]C4))")
-                    With .Item(.Count).Borders(VBA.Constants.xlTop)
-                        .LineStyle = VBA.XlLineStyle.xlContinuous
+                    With .Item(.Count).Borders(Excel.Constants.xlTop)
+                        .LineStyle = Excel.XlLineStyle.xlContinuous
                         .TintAndShade = 0
-                        .Weight = VBA.XlBorderWeight.xlThin
+                        .Weight = Excel.XlBorderWeight.xlThin
                     End With
                     .Item(.Count).StopIfTrue = False
                 End With
 
             Else
                 With .Columns("$B:$H").FormatConditions
-                    .Add(Type:=VBA.XlFormatConditionType.xlExpression, _
+                    .Add(Type:=Excel.XlFormatConditionType.xlExpression, _
                         Formula1:="=AND(ROW()>2,OR(RC2<>R[-1]C2,RC3<>R[-1]C3))")
-                    With .Item(.Count).Borders(VBA.Constants.xlTop)
-                        .LineStyle = VBA.XlLineStyle.xlContinuous
+                    With .Item(.Count).Borders(Excel.Constants.xlTop)
+                        .LineStyle = Excel.XlLineStyle.xlContinuous
                         .TintAndShade = 0
-                        .Weight = VBA.XlBorderWeight.xlThin
+                        .Weight = Excel.XlBorderWeight.xlThin
                     End With
                     .Item(.Count).StopIfTrue = False
                 End With
@@ -1020,14 +1020,14 @@ Friend Class dlgExcelVBASearchKeywordsBt
             With .Columns("$B:$C").FormatConditions
                 ' RC3<>"" leaves empty rows alone. When folder and file equal the row above, those
                 ' names and the border between them take theme color 1.
-                .Add(Type:=VBA.XlFormatConditionType.xlExpression, _
+                .Add(Type:=Excel.XlFormatConditionType.xlExpression, _
                     Formula1:="=AND(ROW()>2,RC3<>"""",RC2=R[-1]C2,RC3=R[-1]C3)")
                 With .Item(.Count).Font
                     .ThemeColor = 1
                     .TintAndShade = 0
                 End With
-                With .Item(.Count).Borders(VBA.Constants.xlTop)
-                    .LineStyle = VBA.XlLineStyle.xlContinuous
+                With .Item(.Count).Borders(Excel.Constants.xlTop)
+                    .LineStyle = Excel.XlLineStyle.xlContinuous
                     .ThemeColor = 1
                     .TintAndShade = 0
                     .Weight = 1
@@ -1040,7 +1040,7 @@ Friend Class dlgExcelVBASearchKeywordsBt
             With .Columns("$H").FormatConditions
                 ' Column H text starting with an apostrophe, as matched comments do, gets its own
                 ' font. Text starting with "※" gets a bold one.
-                .Add(Type:=VBA.XlFormatConditionType.xlExpression, _
+                .Add(Type:=Excel.XlFormatConditionType.xlExpression, _
                     Formula1:="=AND(RC<>"""",LEFT(RC,1)=""'"")")
                 With .Item(.Count).Font
                     .Color = -16744448
@@ -1048,7 +1048,7 @@ Friend Class dlgExcelVBASearchKeywordsBt
                 End With
                 .Item(.Count).StopIfTrue = False
 
-                .Add(Type:=VBA.XlFormatConditionType.xlExpression, _
+                .Add(Type:=Excel.XlFormatConditionType.xlExpression, _
                     Formula1:="=AND(RC<>"""",LEFT(RC,1)=""※"")")
                 With .Item(.Count).Font
                     .Bold = True
@@ -1068,8 +1068,8 @@ Friend Class dlgExcelVBASearchKeywordsBt
     '-----------------------------------------------------------------------------
     '   処理内容：
     '-----------------------------------------------------------------------------
-    Private Sub GP_SetPageSetup1(ByRef objExcel As VBA.Application, _
-                                 ByRef objSH1 As VBA.Worksheet)
+    Private Sub GP_SetPageSetup1(ByRef objExcel As Excel.Application, _
+                                 ByRef objSH1 As Excel.Worksheet)
 
         With objSH1
 
@@ -1093,10 +1093,10 @@ Friend Class dlgExcelVBASearchKeywordsBt
                     .PrintGridlines = True
                     .CenterHorizontally = True
                     .CenterVertically = False
-                    .Orientation = VBA.XlPageOrientation.xlLandscape
+                    .Orientation = Excel.XlPageOrientation.xlLandscape
                     .Draft = False
-                    .PaperSize = VBA.XlPaperSize.xlPaperA4
-                    .FirstPageNumber = VBA.Constants.xlAutomatic
+                    .PaperSize = Excel.XlPaperSize.xlPaperA4
+                    .FirstPageNumber = Excel.Constants.xlAutomatic
 
                     ' With wrapping the sheet prints at 100%. Otherwise it is scaled to one page
                     ' wide, with as many pages tall as needed.
@@ -1118,8 +1118,8 @@ Friend Class dlgExcelVBASearchKeywordsBt
     '  処理日付：2016/03/10
     '  処理内容：シートセットアップ２
     '=====================================================================
-    Private Sub GP_SetUpSheet2(ByRef objExcel As VBA.Application, _
-                               ByRef objSH2 As VBA.Worksheet)
+    Private Sub GP_SetUpSheet2(ByRef objExcel As Excel.Application, _
+                               ByRef objSH2 As Excel.Worksheet)
 
         With objSH2
             .Activate()
@@ -1134,48 +1134,48 @@ Friend Class dlgExcelVBASearchKeywordsBt
             With .Columns("$A")
                 .ColumnWidth = 4.5
                 .NumberFormatLocal = "0"
-                .HorizontalAlignment = VBA.Constants.xlRight
-                .VerticalAlignment = VBA.Constants.xlCenter
+                .HorizontalAlignment = Excel.Constants.xlRight
+                .VerticalAlignment = Excel.Constants.xlCenter
             End With
 
             'B列
             With .Columns("$B")
                 .ColumnWidth = 30
                 .NumberFormatLocal = "@"
-                .HorizontalAlignment = VBA.Constants.xlLeft
-                .VerticalAlignment = VBA.Constants.xlCenter
+                .HorizontalAlignment = Excel.Constants.xlLeft
+                .VerticalAlignment = Excel.Constants.xlCenter
             End With
 
             'C列
             With .Columns("$C")
                 .ColumnWidth = 30
                 .NumberFormatLocal = "@"
-                .HorizontalAlignment = VBA.Constants.xlLeft
-                .VerticalAlignment = VBA.Constants.xlCenter
+                .HorizontalAlignment = Excel.Constants.xlLeft
+                .VerticalAlignment = Excel.Constants.xlCenter
             End With
 
             'D列
             With .Columns("$D")
                 .ColumnWidth = 18
                 .NumberFormatLocal = "@"
-                .HorizontalAlignment = VBA.Constants.xlLeft
-                .VerticalAlignment = VBA.Constants.xlCenter
+                .HorizontalAlignment = Excel.Constants.xlLeft
+                .VerticalAlignment = Excel.Constants.xlCenter
             End With
 
             'E列
             With .Columns("$E")
                 .ColumnWidth = 6
                 .NumberFormatLocal = "#,##0;[赤]-#,##0"
-                .HorizontalAlignment = VBA.Constants.xlRight
-                .VerticalAlignment = VBA.Constants.xlCenter
+                .HorizontalAlignment = Excel.Constants.xlRight
+                .VerticalAlignment = Excel.Constants.xlCenter
             End With
 
             'F列
             With .Columns("$F")
                 .ColumnWidth = 17.13
                 .NumberFormatLocal = "@"
-                .HorizontalAlignment = VBA.Constants.xlLeft
-                .VerticalAlignment = VBA.Constants.xlCenter
+                .HorizontalAlignment = Excel.Constants.xlLeft
+                .VerticalAlignment = Excel.Constants.xlCenter
             End With
 
             'ヘッダー行
@@ -1186,11 +1186,11 @@ Friend Class dlgExcelVBASearchKeywordsBt
             .Range("$E$1").Value = "件数"
             .Range("$F$1").Value = "備考"
 
-            Dim objHead1 As VBA.Range = .Range("$A$1:$F$1")
+            Dim objHead1 As Excel.Range = .Range("$A$1:$F$1")
             With objHead1
                 .NumberFormatLocal = "@"
-                .HorizontalAlignment = VBA.Constants.xlCenter
-                .VerticalAlignment = VBA.Constants.xlCenter
+                .HorizontalAlignment = Excel.Constants.xlCenter
+                .VerticalAlignment = Excel.Constants.xlCenter
 
                 With .Font
                     .Name = "ＭＳ Ｐゴシック"
@@ -1199,22 +1199,22 @@ Friend Class dlgExcelVBASearchKeywordsBt
                     .ColorIndex = 2         '白
                 End With
 
-                With .Borders(VBA.XlBordersIndex.xlEdgeBottom)
+                With .Borders(Excel.XlBordersIndex.xlEdgeBottom)
                     .LineStyle = 1
                     .Weight = 2
-                    .ColorIndex = VBA.Constants.xlAutomatic
+                    .ColorIndex = Excel.Constants.xlAutomatic
                 End With
 
-                With .Borders(VBA.XlBordersIndex.xlInsideVertical)
+                With .Borders(Excel.XlBordersIndex.xlInsideVertical)
                     .LineStyle = 1
                     .Weight = 1
-                    .ColorIndex = VBA.Constants.xlAutomatic
+                    .ColorIndex = Excel.Constants.xlAutomatic
                 End With
 
                 With .Interior
                     .ColorIndex = 23
-                    .Pattern = VBA.Constants.xlSolid
-                    .PatternColorIndex = VBA.Constants.xlAutomatic
+                    .Pattern = Excel.Constants.xlSolid
+                    .PatternColorIndex = Excel.Constants.xlAutomatic
                 End With
 
                 'オートフィルタ未設定の場合には設定する
@@ -1253,7 +1253,7 @@ Friend Class dlgExcelVBASearchKeywordsBt
     '-----------------------------------------------------------------------------
     '   処理内容：
     '-----------------------------------------------------------------------------
-    Private Sub GP_SetFormatConditions2(ByRef objSH2 As VBA.Worksheet)
+    Private Sub GP_SetFormatConditions2(ByRef objSH2 As Excel.Worksheet)
 
         With objSH2
 
@@ -1264,35 +1264,35 @@ Friend Class dlgExcelVBASearchKeywordsBt
             If g_blnSeparateModule Then
                 ' Same grouping borders as the first sheet, over columns B to F.
                 With .Columns("$B:$C").FormatConditions
-                    .Add(Type:=VBA.XlFormatConditionType.xlExpression, _
+                    .Add(Type:=Excel.XlFormatConditionType.xlExpression, _
                         Formula1:="=AND(ROW()>2,OR(RC2<>R[-1]C2,RC3<>R[-1]C3))")
-                    With .Item(.Count).Borders(VBA.Constants.xlTop)
-                        .LineStyle = VBA.XlLineStyle.xlContinuous
+                    With .Item(.Count).Borders(Excel.Constants.xlTop)
+                        .LineStyle = Excel.XlLineStyle.xlContinuous
                         .TintAndShade = 0
-                        .Weight = VBA.XlBorderWeight.xlThin
+                        .Weight = Excel.XlBorderWeight.xlThin
                     End With
                     .Item(.Count).StopIfTrue = False
                 End With
 
                 With .Columns("$D:$F").FormatConditions
-                    .Add(Type:=VBA.XlFormatConditionType.xlExpression, _
+                    .Add(Type:=Excel.XlFormatConditionType.xlExpression, _
                         Formula1:="=AND(ROW()>2,OR(RC2<>R[-1]C2,RC3<>R[-1]C3,RC4<>R[-1]C4))")
-                    With .Item(.Count).Borders(VBA.Constants.xlTop)
-                        .LineStyle = VBA.XlLineStyle.xlContinuous
+                    With .Item(.Count).Borders(Excel.Constants.xlTop)
+                        .LineStyle = Excel.XlLineStyle.xlContinuous
                         .TintAndShade = 0
-                        .Weight = VBA.XlBorderWeight.xlThin
+                        .Weight = Excel.XlBorderWeight.xlThin
                     End With
                     .Item(.Count).StopIfTrue = False
                 End With
 
             Else
                 With .Columns("$B:$F").FormatConditions
-                    .Add(Type:=VBA.XlFormatConditionType.xlExpression, _
+                    .Add(Type:=Excel.XlFormatConditionType.xlExpression, _
                         Formula1:="=AND(ROW()>2,OR(RC2<>R[-1]C2,RC3<>R[-1]C3))")
-                    With .Item(.Count).Borders(VBA.Constants.xlTop)
-                        .LineStyle = VBA.XlLineStyle.xlContinuous
+                    With .Item(.Count).Borders(Excel.Constants.xlTop)
+                        .LineStyle = Excel.XlLineStyle.xlContinuous
                         .TintAndShade = 0
-                        .Weight = VBA.XlBorderWeight.xlThin
+                        .Weight = Excel.XlBorderWeight.xlThin
                     End With
                     .Item(.Count).StopIfTrue = False
                 End With
@@ -1301,14 +1301,14 @@ Friend Class dlgExcelVBASearchKeywordsBt
 
             'C列のフォント
             With .Columns("$B:$C").FormatConditions
-                .Add(Type:=VBA.XlFormatConditionType.xlExpression, _
+                .Add(Type:=Excel.XlFormatConditionType.xlExpression, _
                     Formula1:="=AND(ROW()>2,RC3<>"""",RC2=R[-1]C2,RC3=R[-1]C3)")
                 With .Item(.Count).Font
                     .ThemeColor = 1
                     .TintAndShade = 0
                 End With
-                With .Item(.Count).Borders(VBA.Constants.xlTop)
-                    .LineStyle = VBA.XlLineStyle.xlContinuous
+                With .Item(.Count).Borders(Excel.Constants.xlTop)
+                    .LineStyle = Excel.XlLineStyle.xlContinuous
                     .ThemeColor = 1
                     .TintAndShade = 0
                     .Weight = 1
@@ -1325,8 +1325,8 @@ Friend Class dlgExcelVBASearchKeywordsBt
     '-----------------------------------------------------------------------------
     '   処理内容：
     '-----------------------------------------------------------------------------
-    Private Sub GP_SetPageSetup2(ByRef objExcel As VBA.Application, _
-                                 ByRef objSH2 As VBA.Worksheet)
+    Private Sub GP_SetPageSetup2(ByRef objExcel As Excel.Application, _
+                                 ByRef objSH2 As Excel.Worksheet)
 
         With objSH2
 
@@ -1349,10 +1349,10 @@ Friend Class dlgExcelVBASearchKeywordsBt
                     .PrintGridlines = True
                     .CenterHorizontally = True
                     .CenterVertically = False
-                    .Orientation = VBA.XlPageOrientation.xlPortrait
+                    .Orientation = Excel.XlPageOrientation.xlPortrait
                     .Draft = False
-                    .PaperSize = VBA.XlPaperSize.xlPaperA4
-                    .FirstPageNumber = VBA.Constants.xlAutomatic
+                    .PaperSize = Excel.XlPaperSize.xlPaperA4
+                    .FirstPageNumber = Excel.Constants.xlAutomatic
                     .Zoom = False
                     .FitToPagesWide = 1
                     .FitToPagesTall = False
@@ -1437,8 +1437,8 @@ Friend Class dlgExcelVBASearchKeywordsBt
     '   引数：objExcel (I)Application
     '         objWbk   (O)Workbook
     '-----------------------------------------------------------------------------
-    Private Function FP_OpenWorkbook(ByRef objExcel As VBA.Application, _
-                                     ByRef objWbk As VBA.Workbook, _
+    Private Function FP_OpenWorkbook(ByRef objExcel As Excel.Application, _
+                                     ByRef objWbk As Excel.Workbook, _
                                      ByVal strFilename As String, _
                                      ByRef strMSG As String) As Integer
 
@@ -1446,7 +1446,7 @@ Friend Class dlgExcelVBASearchKeywordsBt
         ' Returns 99 when the Workbooks collection itself is unavailable; that message has already
         ' been shown.
         Dim intRtn As Integer = 0
-        Dim objWbks As VBA.Workbooks = Nothing
+        Dim objWbks As Excel.Workbooks = Nothing
 
         Try
             objWbks = objExcel.Workbooks
