@@ -75,7 +75,7 @@ Friend Class dlgExcelVBASearchKeywordsBt
 
     Dim g_cntPath As Integer
     Dim g_cntFile As Integer
-    Dim g_cntModile As Integer
+    Dim g_cntModule As Integer
     Dim g_cntError As Integer
 
     '=========================================================================
@@ -183,7 +183,7 @@ Friend Class dlgExcelVBASearchKeywordsBt
         End If
 
         g_cntFile = 0
-        g_cntModile = 0
+        g_cntModule = 0
         g_cntError = 0
         Dim tblSheet1(-1) As g_typSheet1
         Dim tblSheet2(-1) As g_typSheet2
@@ -538,7 +538,7 @@ Friend Class dlgExcelVBASearchKeywordsBt
         Dim cntAll As Integer = 0                   '処理件数.ALL
         Dim cntMatch As Integer = 0                 '処理件数.Match
 
-        Dim strProcedureNo As String = String.Empty
+        Dim strProcedure As String = String.Empty
         Dim strScope As String = String.Empty
 
         Dim strRec_Prev As String = String.Empty    '前行レコード内容
@@ -589,7 +589,7 @@ Friend Class dlgExcelVBASearchKeywordsBt
 
                     ' Position of the first apostrophe outside a string literal, or 999999 when
                     ' there is none. Procedure keywords at or after it are ignored.
-                    Dim lngPosComment As Integer = FP_GetStartComment(strRec)
+                    Dim intPosComment As Integer = FP_GetStartComment(strRec)
 
                     'ここにきた: 対象確定
                     If strRecU <> "OPTION EXPLICIT" Then
@@ -608,11 +608,11 @@ Friend Class dlgExcelVBASearchKeywordsBt
                         If strRecU.StartsWith("END SUB") OrElse _
                             strRecU.StartsWith("END FUNCTION") OrElse _
                             strRecU.StartsWith("END PROPERTY") Then
-                            strProcedureNo = String.Empty
+                            strProcedure = String.Empty
                             strScope = String.Empty
                         Else
-                            GP_CheckProcedure(strRec, strRecU, lngPosComment, _
-                                              strProcedureNo, strScope)
+                            GP_CheckProcedure(strRec, strRecU, intPosComment, _
+                                              strProcedure, strScope)
                         End If
 
                     End If
@@ -694,7 +694,7 @@ Friend Class dlgExcelVBASearchKeywordsBt
                         GP_AddSheet1Member(objFileInfo, _
                                            objVBCompo.Name, _
                                            intLineNo_Target, _
-                                           strProcedureNo, _
+                                           strProcedure, _
                                            strScope, _
                                            strRecord2, _
                                            tblSheet1)
@@ -1501,11 +1501,11 @@ Friend Class dlgExcelVBASearchKeywordsBt
     '-----------------------------------------------------------------------------
     '   名称：レコード行継続判定
     '-----------------------------------------------------------------------------
-    Private Function FP_CheckRowContinue(ByVal strRec2 As String) As Boolean
+    Private Function FP_CheckRowContinue(ByVal strRec As String) As Boolean
 
         ' The space is required, so a line ending in an identifier with a trailing underscore is
         ' not joined.
-        Return strRec2.EndsWith(" _")
+        Return strRec.EndsWith(" _")
 
     End Function
 
@@ -1551,7 +1551,7 @@ Friend Class dlgExcelVBASearchKeywordsBt
     '   引数：strRec    (I)行処理の場合編集前レコード内容
     '         strRecU   (I)行処理中レコード内容（空白除却・大文字化済）
     '-----------------------------------------------------------------------------
-    Private Sub GP_CheckProcedure(ByVal strRec2 As String, _
+    Private Sub GP_CheckProcedure(ByVal strRec As String, _
                                   ByVal strRecU As String, _
                                   ByVal lngPosComment As Long, _
                                   ByRef strProcedure As String, _
@@ -1563,7 +1563,7 @@ Friend Class dlgExcelVBASearchKeywordsBt
         Dim intPos As Integer = strRecU.IndexOf(" SUB ")
 
         If strRecU.StartsWith("SUB ") Then
-            Dim strWk As String = strRec2.Substring(4)
+            Dim strWk As String = strRec.Substring(4)
             Dim intPos0 As Integer = strWk.IndexOf("(")
 
             strProcedure = strWk.Substring(0, intPos0).Trim()
@@ -1585,9 +1585,9 @@ Friend Class dlgExcelVBASearchKeywordsBt
                 End If
             End If
 
-            strScope = strRec2.Substring(0, intPos).Trim()
+            strScope = strRec.Substring(0, intPos).Trim()
 
-            Dim strWk As String = strRec2.Substring(intPos + 4)
+            Dim strWk As String = strRec.Substring(intPos + 4)
             Dim intPos0 As Integer = strWk.IndexOf("(")
 
             ' The name is the text between the keyword and the first "(". For example, "Public
@@ -1600,7 +1600,7 @@ Friend Class dlgExcelVBASearchKeywordsBt
         intPos = strRecU.IndexOf(" FUNCTION ")
 
         If strRecU.StartsWith("FUNCTION ") Then
-            Dim strWk As String = strRec2.Substring(9)
+            Dim strWk As String = strRec.Substring(9)
             Dim intPos0 As Integer = strWk.IndexOf("(")
 
             strProcedure = strWk.Substring(0, intPos0).Trim()
@@ -1620,9 +1620,9 @@ Friend Class dlgExcelVBASearchKeywordsBt
                 End If
             End If
 
-            strScope = strRec2.Substring(0, intPos).Trim()
+            strScope = strRec.Substring(0, intPos).Trim()
 
-            Dim strWk As String = strRec2.Substring(intPos + 9)
+            Dim strWk As String = strRec.Substring(intPos + 9)
             Dim intPos0 As Integer = strWk.IndexOf("(")
 
             strProcedure = strWk.Substring(0, intPos0).Trim()
@@ -1632,7 +1632,7 @@ Friend Class dlgExcelVBASearchKeywordsBt
         intPos = strRecU.IndexOf(" PROPERTY ")
 
         If strRecU.StartsWith("PROPERTY ") Then
-            Dim strWk As String = strRec2.Substring(9)
+            Dim strWk As String = strRec.Substring(9)
             Dim intPos0 As Integer = strWk.IndexOf("(")
 
             strProcedure = strWk.Substring(0, intPos0).Trim()
@@ -1650,11 +1650,11 @@ Friend Class dlgExcelVBASearchKeywordsBt
                 End If
             End If
 
-            strScope = strRec2.Substring(0, intPos).Trim()
+            strScope = strRec.Substring(0, intPos).Trim()
 
             ' For properties the accessor word stays in the name, e.g. "Public Property Get
             ' Total()" gives "Get Total".
-            Dim strWk As String = strRec2.Substring(intPos + 9)
+            Dim strWk As String = strRec.Substring(intPos + 9)
             Dim intPos0 As Integer = strWk.IndexOf("(")
 
             strProcedure = strWk.Substring(0, intPos0).Trim()
