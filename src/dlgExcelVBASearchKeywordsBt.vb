@@ -587,8 +587,8 @@ Friend Class dlgExcelVBASearchKeywordsBt
                     'ここにきた: 非スペース行
                     strRecU = strRec.ToUpper()                              '大文字化
 
-                    ' Position of the first apostrophe outside a string literal, or 999999 when
-                    ' there is none. Procedure keywords at or after it are ignored.
+                    ' Position of the first apostrophe outside a string literal, or g_cnsNoComment
+                    ' when there is none. Procedure keywords at or after it are ignored.
                     Dim intPosComment As Integer = FP_GetStartComment(strRec)
 
                     'ここにきた: 対象確定
@@ -903,14 +903,14 @@ Friend Class dlgExcelVBASearchKeywordsBt
                 End With
 
                 With .Borders(Excel.XlBordersIndex.xlEdgeBottom)
-                    .LineStyle = 1
-                    .Weight = 2
+                    .LineStyle = Excel.XlLineStyle.xlContinuous
+                    .Weight = Excel.XlBorderWeight.xlThin
                     .ColorIndex = Excel.Constants.xlAutomatic
                 End With
 
                 With .Borders(Excel.XlBordersIndex.xlInsideVertical)
-                    .LineStyle = 1
-                    .Weight = 1
+                    .LineStyle = Excel.XlLineStyle.xlContinuous
+                    .Weight = Excel.XlBorderWeight.xlHairline
                     .ColorIndex = Excel.Constants.xlAutomatic
                 End With
 
@@ -1030,7 +1030,7 @@ Friend Class dlgExcelVBASearchKeywordsBt
                     .LineStyle = Excel.XlLineStyle.xlContinuous
                     .ThemeColor = 1
                     .TintAndShade = 0
-                    .Weight = 1
+                    .Weight = Excel.XlBorderWeight.xlHairline
                 End With
                 .Item(.Count).StopIfTrue = False
 
@@ -1200,14 +1200,14 @@ Friend Class dlgExcelVBASearchKeywordsBt
                 End With
 
                 With .Borders(Excel.XlBordersIndex.xlEdgeBottom)
-                    .LineStyle = 1
-                    .Weight = 2
+                    .LineStyle = Excel.XlLineStyle.xlContinuous
+                    .Weight = Excel.XlBorderWeight.xlThin
                     .ColorIndex = Excel.Constants.xlAutomatic
                 End With
 
                 With .Borders(Excel.XlBordersIndex.xlInsideVertical)
-                    .LineStyle = 1
-                    .Weight = 1
+                    .LineStyle = Excel.XlLineStyle.xlContinuous
+                    .Weight = Excel.XlBorderWeight.xlHairline
                     .ColorIndex = Excel.Constants.xlAutomatic
                 End With
 
@@ -1311,7 +1311,7 @@ Friend Class dlgExcelVBASearchKeywordsBt
                     .LineStyle = Excel.XlLineStyle.xlContinuous
                     .ThemeColor = 1
                     .TintAndShade = 0
-                    .Weight = 1
+                    .Weight = Excel.XlBorderWeight.xlHairline
                 End With
                 .Item(.Count).StopIfTrue = False
             End With
@@ -1515,9 +1515,9 @@ Friend Class dlgExcelVBASearchKeywordsBt
     '-----------------------------------------------------------------------------
     Private Function FP_GetStartComment(ByVal strRec As String) As Integer
 
-        ' 999999 means no comment. It is larger than any real position, so GP_CheckProcedure
-        ' accepts keywords anywhere on the line.
-        Dim intStart As Integer = 999999
+        ' g_cnsNoComment means no comment. It is larger than any real position, so
+        ' GP_CheckProcedure accepts keywords anywhere on the line.
+        Dim intStart As Integer = g_cnsNoComment
         Dim ii As Integer = 0
         Dim intEnd As Integer = strRec.Length
         Dim blnStart As Boolean = False

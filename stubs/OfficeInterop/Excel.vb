@@ -34,6 +34,7 @@ Namespace Microsoft.Office.Interop.Excel
     End Enum
 
     Public Enum XlBorderWeight
+        xlHairline = 1
         xlThin = 2
     End Enum
 
