@@ -542,19 +542,19 @@ Partial Public Class frmExcelVBASearchKeywords
                     GP_SetEnabled(False)
 
                     Dim intUBound As Integer = g_tblSystem.GetUpperBound(0)
-                    Dim stCntr1 As Integer
-                    Dim stCntr2 As Integer
+                    Dim intCntr1 As Integer
+                    Dim intCntr2 As Integer
                     ' The new table is one element shorter. Deleting the only entry gives an upper
                     ' bound of -1, an empty table.
                     Dim tblSystem(intUBound - 1) As g_typSystem
-                    stCntr1 = 0
-                    stCntr2 = -1
-                    While stCntr1 <= intUBound
-                        If stCntr1 <> intSMNo Then
-                            stCntr2 += 1
-                            tblSystem(stCntr2) = g_tblSystem(stCntr1)
+                    intCntr1 = 0
+                    intCntr2 = -1
+                    While intCntr1 <= intUBound
+                        If intCntr1 <> intSMNo Then
+                            intCntr2 += 1
+                            tblSystem(intCntr2) = g_tblSystem(intCntr1)
                         End If
-                        stCntr1 += 1
+                        intCntr1 += 1
                     End While
                     g_tblSystem = DirectCast(tblSystem.Clone(), g_typSystem())
                     g_swUpdate = True
@@ -632,7 +632,7 @@ Partial Public Class frmExcelVBASearchKeywords
                 g_objOmitDoubleClick.OmitDoubleClick = True
 
                 ' 開始日時（秒）]
-                Dim dbSeconds1 As Date = Now
+                Dim dtStart As Date = Now
 
                 Dim intRC As Integer = -1   ' 戻り値
 
@@ -642,7 +642,7 @@ Partial Public Class frmExcelVBASearchKeywords
                 Application.DoEvents()
                 Using objBt As New dlgExcelVBASearchKeywordsBt()
                     ' 変数の設定
-                    objBt.prpSystemTitle = CBO_SYSTEM_TITLE.Text.ToString.Trim
+                    objBt.prpSystemTitle = CBO_SYSTEM_TITLE.Text.Trim
                     objBt.prpRootPathname = CCN_PATHNAME.PathName
                     objBt.prpKeyword = tblKeyword
                     objBt.prpDispKeyword = strReport
@@ -660,12 +660,11 @@ Partial Public Class frmExcelVBASearchKeywords
                     objBt.prpNewInstance = OPT_NEW_INSTANCE.Checked
                     objBt.prpCellWordWrap = CHK_WORDWRAP.Checked
 
-                    Dim dlgCC As dlgExcelVBASearchKeywordsBt = objBt
                     ' ダイアログの表示
 
-                    dlgCC.ShowDialog(Me)
+                    objBt.ShowDialog(Me)
 
-                    intRC = dlgCC.prpReturnValue
+                    intRC = objBt.prpReturnValue
                     ' Any return value of 1 or more stores the profile. Only 1 shows the elapsed
                     ' time, and only when the run took at least 10 seconds.
                     If intRC >= 1 Then
@@ -676,10 +675,10 @@ Partial Public Class frmExcelVBASearchKeywords
                 End Using
 
                 If intRC = 1 Then
-                    Dim AP_VW_Second As Double = (Now() - dbSeconds1).TotalSeconds
-                    If AP_VW_Second >= 10.0# Then
+                    Dim dblSeconds As Double = (Now() - dtStart).TotalSeconds
+                    If dblSeconds >= 10.0# Then
                         strReport = "処理が終了しました。" & ControlChars.CrLf
-                        strReport = strReport & "処理時間は " & AP_VW_Second.ToString("0.000") & "秒です。"
+                        strReport = strReport & "処理時間は " & dblSeconds.ToString("0.000") & "秒です。"
                         MessageBox2.DialogShowTm(Me, strReport, 2, "ExcelVBAキーワード使用一覧", _
                                        MessageBoxButtons.OK, _
                                        MessageBoxIcon.Information, _
@@ -724,7 +723,7 @@ Partial Public Class frmExcelVBASearchKeywords
         strDupli = String.Empty
 
         ' システムタイトルの有無をチェック
-        If CBO_SYSTEM_TITLE.Text.ToString.Trim.Length = 0 Then
+        If CBO_SYSTEM_TITLE.Text.Trim.Length = 0 Then
             GP_AppendMessage(strErrMSG, "「システムタイトル」が入力されていません。")
         End If
 
@@ -882,7 +881,7 @@ Partial Public Class frmExcelVBASearchKeywords
     Private Sub GP_AddSystemTitle()
 
         ' システムタイトル
-        Dim strTitle As String = CBO_SYSTEM_TITLE.Text.ToString.Trim
+        Dim strTitle As String = CBO_SYSTEM_TITLE.Text.Trim
         ' ルートフォルダパス名
         Dim strRootPathname As String = CCN_PATHNAME.PathName
 

@@ -217,16 +217,16 @@ Module modAboutExcel2
         ' so Substring(9) gives "xltm", which becomes "XLTM". With no dot, InStrRev returns 0 and
         ' the whole name is compared.
         Dim intExtension As Integer = InStrRev(strExcelFileName, ".", , CompareMethod.Text)
-        Dim strExtensionAcrive As String = strExcelFileName.Substring(intExtension).ToUpper
+        Dim strExtension As String = strExcelFileName.Substring(intExtension).ToUpper
         Dim strDirectorySeparatorChar As String = System.IO.Path.DirectorySeparatorChar
         ' EnableEvents is set only on the file path. The empty-name branch returns before this
         ' line and leaves it unchanged.
         objExcel.EnableEvents = blnEnableEvents
 
         Try
-            If strExtensionAcrive = "XLT" OrElse _
-               strExtensionAcrive = "XLTM" OrElse _
-               strExtensionAcrive = "XLTX" Then
+            If strExtension = "XLT" OrElse _
+               strExtension = "XLTM" OrElse _
+               strExtension = "XLTX" Then
                 ' Templates are added as a new book based on the template, so the template file
                 ' itself is not opened for editing.
                 objWBK = objBooks.Add(strExcelFileName)
@@ -254,7 +254,7 @@ Module modAboutExcel2
                         End If
                     Next
                 End If
-                objWBK = objBooks.Open(strExcelFileName, CType(intUpdateLinks, Object), blnReadOnly)
+                objWBK = objBooks.Open(strExcelFileName, intUpdateLinks, blnReadOnly)
             End If
             FP_GetWorkbook = True
             Exit Function
