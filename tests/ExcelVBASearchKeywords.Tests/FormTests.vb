@@ -205,6 +205,8 @@ Public Class FormTests
 
                         File.Move(strGuide, strGuide & ".moved")
                         Try
+                            ' Past the double-click time, so this click is not taken as a repeat.
+                            Pump()
                             frmMain.MNU_GUIDE.PerformClick()
                             Assert.NotEmpty(objBoxes.Texts.Single())
                         Finally
